@@ -47,9 +47,9 @@ Public Class Connect
             iIndex = oBtn.Index + 1
             ' New control to MenuBar and retrieve it
             oDDLCtrlCol = oMenubar.Controls()
-            ' A non-temporary control persists after the host closes, which is why OnDisconnection
-            ' deletes it explicitly.
-            cbComboBox = DirectCast(oDDLCtrlCol.Add(Type:=Microsoft.VisualStudio.CommandBars.MsoControlType.msoControlComboBox, Temporary:=False), Microsoft.VisualStudio.CommandBars.CommandBarComboBox)
+            ' A temporary control is dropped when the host closes, so the next start adds no second
+            ' one; OnDisconnection deletes it when the user unloads.
+            cbComboBox = DirectCast(oDDLCtrlCol.Add(Type:=Microsoft.VisualStudio.CommandBars.MsoControlType.msoControlComboBox, Temporary:=True), Microsoft.VisualStudio.CommandBars.CommandBarComboBox)
 
             ' Set control style and add it to the toolbar
             Try
@@ -73,11 +73,9 @@ Public Class Connect
     End Sub
 
     Private Sub OnCodeElement_Deleted(ByVal oParent As Object, ByVal oDeletedElement As EnvDTE.CodeElement) Handles oCodeModelEvents.ElementDeleted
-        Dim oElem As EnvDTE.CodeElement
-        oElem = DirectCast(oParent, EnvDTE.CodeElement)
-        ' Refreshes whichever window is active, not necessarily the one holding the deleted
-        ' element.
-        sb_Refresh(oElem.DTE.ActiveWindow)
+        ' oParent is a code element, or the project item for a top-level one. Refreshes whichever
+        ' window is active, not necessarily the one holding the deleted element.
+        sb_Refresh(oDTE2.ActiveWindow)
     End Sub
 
     Private Sub sb_BuildProcTable()
@@ -105,8 +103,7 @@ Public Class Connect
                     oCodeModelEvents = Nothing
                     pb_ProcDDLStarted = False
 
-                    ' Only a user unload removes the combo; other disconnect modes leave it on the
-                    ' menu bar.
+                    ' Only a user unload removes the combo here; the host drops it when it closes.
                     cbComboBox.Delete()
             End Select
         Catch e As Exception

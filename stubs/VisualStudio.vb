@@ -71,6 +71,7 @@ Public Class Host
         If oConnect Is Nothing Then Return
         oConnect.OnBeginShutdown(Nothing)
         oConnect.OnDisconnection(ext_DisconnectMode.ext_dm_HostShutdown, Nothing)
+        Items.RemoveAll(Function(o) o.Temporary)
     End Sub
 
     Public Function Show() As String
@@ -97,7 +98,7 @@ Public Class Host
     ''' Type, Id, Parameter, Before (a 1-based place, else the end), Temporary.
     ''' </summary>
     Public Function Add(ByVal ParamArray oArgs() As Object) As Ctl
-        Dim oCtl As New Ctl With {.Bar = Me, .Type = oArgs(0)}
+        Dim oCtl As New Ctl With {.Bar = Me, .Type = oArgs(0), .Temporary = oArgs(4)}
         Items.Insert(If(TypeOf oArgs(3) Is Missing, Items.Count, oArgs(3) - 1), oCtl)
         Return oCtl
     End Function
@@ -120,8 +121,8 @@ Public Class Host
             Dim oSame As Elem = oGone.Find(Function(o) o.Key = oElem.Key)
             If oSame Is Nothing Then Raise("ElementAdded", oElem) Else oGone.Remove(oSame)
         Next
-        For Each oElem In oGone
-            Raise("ElementDeleted", oElem.Parent, oElem)
+        For Each oElem In oGone.Where(Function(o) Not oGone.Contains(o.Parent))
+            Raise("ElementDeleted", If(oElem.Parent.Key Is Nothing, CObj(oDoc), oElem.Parent), oElem)
         Next
     End Sub
 End Class
@@ -202,6 +203,7 @@ Public Class Ctl
     Public Type As MsoControlType
     Public Caption, Text As String
     Public Enabled As Boolean = True
+    Public Temporary As Boolean
     Public Width, DropDownLines As Integer
     Public ReadOnly Entries As New List(Of String)
 
@@ -254,6 +256,7 @@ Public Class Win
     Public Sub Read()
         Dim oTree As SyntaxTree = VisualBasicSyntaxTree.ParseText(File.ReadAllText(sFile))
         Lines = oTree.GetText.Lines.Select(Function(o) o.ToString).ToArray
+        CaretLine = Math.Min(CaretLine, Lines.Length)
         FileCodeModel = New Elem(oHost)
         FileCodeModel.ReadMembers(oTree.GetRoot.ChildNodes)
     End Sub

@@ -69,13 +69,13 @@ End Module"
         File.WriteAllText(sFile, sSource.Replace("Module Tools", "Module Tools" & vbLf & "Sub Delta() : End Sub"))
         oHost.Execute("reload")
         Assert.Equal({"Alpha", "Beta", "Beta", "Delta", "Gamma", "New"}, fn_Combo.Entries)
-        File.WriteAllText(sFile, sSource.Replace("Sub Gamma() : End Sub", ""))
+        File.WriteAllText(sFile, sSource.Remove(sSource.IndexOf("Module")))
         oHost.Execute("reload")
-        Assert.Equal({"Alpha", "Beta", "Beta", "New"}, fn_Combo.Entries)
+        Assert.Equal({"Alpha", "Gamma", "New"}, fn_Combo.Entries)
     End Sub
 
     <Fact>
-    Public Sub Unload_RemovesDropDownAndStopsListening_HostShutdownKeepsIt()
+    Public Sub Unload_RemovesDropDownAndStopsListening_HostShutdownDropsIt()
         Dim oCombo As Ctl = fn_Combo()
         oHost.Execute("unload")
         Assert.Equal(4, oHost.Items.Count)
@@ -84,6 +84,6 @@ End Module"
 
         Dim oOther As New Host(AppDomain.CurrentDomain.BaseDirectory)
         oOther.Shutdown()
-        Assert.Equal(5, oOther.Items.Count)
+        Assert.Equal(4, oOther.Items.Count)
     End Sub
 End Class
