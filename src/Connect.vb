@@ -35,9 +35,7 @@ Public Class Connect
             Dim oCmdBars As Microsoft.VisualStudio.CommandBars.CommandBars
             Dim iIndex As Integer
             Dim oMenubar As Microsoft.VisualStudio.CommandBars.CommandBar
-            Dim oCmds As EnvDTE80.Commands2
             ' Creates a toolbar or sets the reference to an existing one
-            oCmds = DirectCast(oDTE2.Commands, EnvDTE80.Commands2)
             oCmdBars = DirectCast(oDTE2.CommandBars, Microsoft.VisualStudio.CommandBars.CommandBars)
             oMenubar = oCmdBars.Item("MenuBar")
 
@@ -150,7 +148,6 @@ Public Class Connect
         Dim oCodeClassElems As EnvDTE.CodeElements
         Dim oCodeNamespace As EnvDTE.CodeNamespace
         Dim oCodeNamespaceElems As EnvDTE.CodeElements
-        Dim oCodeFunction As EnvDTE.CodeFunction
         Dim oTextSelection As EnvDTE.TextSelection
         Dim oTextPane As EnvDTE.TextPane
 

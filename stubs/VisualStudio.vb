@@ -2,13 +2,12 @@
 ' beside it and plays the host's part from the user's commands on standard input (README.md).
 
 ''' <summary>
-''' The host as DTE2, Events2, WindowEvents, CodeModelEvents, Commands2, CommandBars and menu bar.
+''' The host as DTE2, Events2, WindowEvents, CodeModelEvents, CommandBars and menu bar.
 ''' </summary>
 Public Class Host
     Inherits StandIn
 
     Public ReadOnly Events As Host = Me
-    Public ReadOnly Commands As Host = Me
     Public ReadOnly CommandBars As Host = Me
     Public ReadOnly Controls As Host = Me
     Public ReadOnly Items As New List(Of Ctl)
