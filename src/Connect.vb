@@ -49,7 +49,6 @@ Public Class Connect
             ' one; OnDisconnection deletes it when the user unloads.
             cbComboBox = DirectCast(oDDLCtrlCol.Add(Type:=Microsoft.VisualStudio.CommandBars.MsoControlType.msoControlComboBox, Temporary:=True), Microsoft.VisualStudio.CommandBars.CommandBarComboBox)
 
-            ' Set control style and add it to the toolbar
             Try
                 ' Set control style and add it to the toolbar
                 With cbComboBox
