@@ -126,7 +126,7 @@ Public Class Connect
         Dim oCodeElems As EnvDTE.CodeElements
         ' Try to obtain the FileCodeModel and then the CodeElements ("file-level")
         If IsNothing(oDoc.ProjectItem.FileCodeModel) = False Then
-            With DirectCast(oDoc.ProjectItem.FileCodeModel, EnvDTE80.FileCodeModel2)
+            With oDoc.ProjectItem.FileCodeModel
                 oCodeElems = .CodeElements
 
                 ' Iterate through each of the file-level elements
