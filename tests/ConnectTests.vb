@@ -1,6 +1,6 @@
 ''' <summary>
-''' One test a job: the add-in loaded from ProcDDL.AddIn by the stand-in of Visual Studio and driven
-''' by the user's commands on a file that the test writes.
+''' One test for each thing the add-in does: the add-in loaded from ProcDDL.AddIn by the stand-in
+''' of Visual Studio and driven by the user's commands on a file that the test writes.
 ''' </summary>
 Public Class ConnectTests
     Private Const sSource As String = "Namespace Outer
